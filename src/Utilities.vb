@@ -38,6 +38,13 @@ Public Class Utilities
 
     End Function
 
+    ''' <summary>
+    ''' Ends a folder path with the platform's separator, so that file names can be appended.
+    ''' </summary>
+    Public Shared Function AddBackslashEndsWith(ByVal str As String) As String
+        Return AddBackslashEndsWith(str, IO.Path.DirectorySeparatorChar)
+    End Function
+
     Public Shared Function RemoveBackslashEndsWith(ByVal str As String, ByVal separator As String) As String
         If str.EndsWith(separator) Then '与えられた文字列がseparatorで終わるなら
             ' Drops one trailing character: "a\b\" gives "a\b".

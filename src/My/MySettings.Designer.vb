@@ -44,4 +44,15 @@ Namespace My
             End Get
         End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.SelfUpdater.My.MySettings
+            Get
+                Return Global.SelfUpdater.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
