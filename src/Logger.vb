@@ -182,8 +182,6 @@ Public Class Logger
                                Optional obj As Object = Nothing, _
                                Optional name As String = "", _
                                Optional nest As Integer = 0)
-        ' Goes through Out, whose first check rejects DEBUG, so this call never writes anything
-        ' whatever LogOutLevel is set to.
         Out(LEVEL.DEBUG, message, ex, obj, name, nest)
         
     End Sub
@@ -232,7 +230,7 @@ Public Class Logger
                           Optional nest As Integer = 0)
 
         'ログを出力する設定なら
-        If AllowLogOut AndAlso LogOutLevel <= lv AndAlso lv <> LEVEL.DEBUG Then
+        If AllowLogOut AndAlso LogOutLevel <= lv Then
 
             '-------------------------------------------
             '出力文字列の生成
@@ -246,7 +244,6 @@ Public Class Logger
 
             'ログレベルに応じた出力フォーマットを設定  
             Select Case lv
-                ' Never taken: the condition above already excludes DEBUG.
                 Case LEVEL.DEBUG
                     log = Log_DEBUG_Template
                 Case LEVEL.INFO
