@@ -23,7 +23,7 @@ Public Class CommandLineArgs
     Public Property UpdateDomain As String = DefaultDomain     ' /ud:xxxx (更新元サイトのドメイン)
     Public Property UpdateSite As String = String.Empty      ' /us:xxxx  (更新サイト名の指定)
     Public Property ResponsePage As String = "confirm.htm"     ' /rp:xxxx        (ダウンロード可否応答ページファイル名 /cm:check時)
-    Public Property UpdatePage As String = String.Empty      ' /up:xxxx (http://で始まらない場合は更新元ドメインからの相対パス)
+    Public Property UpdatePage As String = String.Empty      ' /up:xxxx (http://、https://で始まらない場合は更新元ドメインからの相対パス)
     Public Property DownloadDir As String = "update-download"     ' /dl:update-download (更新ファイル保存フォルダ名)
     Public Property BackupDir As String = "update-backup"     ' /bk:update-backup (更新前ファイルのバックアップフォルダ名)
     Public Property TimeoutTime As String = "90000"      ' /to:90000        (Timeout時間default=90000m秒)
@@ -45,10 +45,10 @@ Public Class CommandLineArgs
         Me.Count = Args.Count         ' コマンドライン引数の個数をセットする
         For i = 0 To Args.Count - 1
             Logger.DebugOut(Args.Item(i).ToString)
-            ' Every argument must be at least four characters long; a shorter one makes Substring
-            ' throw and stops the constructor, so the properties after it keep their defaults.
-            work = Args.Item(i).Substring(0, SwitchLen)      ' コマンドライン引数の頭4文字を取り出す
-            Value = Args.Item(i).Substring(ValueIndex)        ' コマンドライン引数からSWITCH文字(3文字+:)を取り除いた文字列
+            ' Left and Mid take what there is, so an argument shorter than four characters matches
+            ' no switch and is skipped like an unknown one.
+            work = Left(Args.Item(i), SwitchLen)      ' コマンドライン引数の頭4文字を取り出す
+            Value = Mid(Args.Item(i), ValueIndex + 1)        ' コマンドライン引数からSWITCH文字(3文字+:)を取り除いた文字列
             ' Only the switch is matched case-insensitively; the value keeps its case. Unknown
             ' switches are skipped, and a repeated switch overwrites the earlier value.
             Select Case work.ToLower()
@@ -154,7 +154,7 @@ Public Class CommandLineArgs
     Public Function GetUpdatePageUrl() As String
         Dim url As String = String.Empty
 
-        If Me.UpdatePage.IndexOf("http://") > -1 Then
+        If Me.UpdatePage.ToLower().IndexOf("http://") > -1 OrElse Me.UpdatePage.ToLower().IndexOf("https://") > -1 Then
             url = Me.UpdatePage
         Else
             url = Utilities.AddBackslashEndsWith(Me.UpdateDomain, "/") &

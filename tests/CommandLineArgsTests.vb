@@ -11,8 +11,8 @@ Public Class CommandLineArgsTests
 
     <Fact>
     Public Sub ParsesSwitchesAndBuildsACommandLineThatParsesBack()
-        Dim cmd As CommandLineArgs = Parse("/CM:-u", "/Ap:My App", "/to:soon", "/dl:dl", "/od:http://self.example", "/xx:other")
-        Assert.Equal({"-u", "My App", "90000", "dl", "http://self.example", "http://www.updates.example", "confirm.htm", "6"},
+        Dim cmd As CommandLineArgs = Parse("/CM:-u", "ab", "/Ap:My App", "/to:soon", "/dl:dl", "/od:http://self.example", "/xx:other")
+        Assert.Equal({"-u", "My App", "90000", "dl", "http://self.example", "http://www.updates.example", "confirm.htm", "7"},
                      {cmd.CtlCommand, cmd.AppName, cmd.TimeoutTime, cmd.DownloadDir, cmd.OneselfDomain, cmd.UpdateDomain, cmd.ResponsePage, cmd.Count.ToString()})
 
         Dim built As String = cmd.Build()
