@@ -96,8 +96,8 @@ Public Class XMLFunctions
                     fileDet.Path = FileNode.SelectSingleNode("path").InnerText
                 End If
                 If Not FileNode.SelectSingleNode("update") Is Nothing Then
-                    ' The conversion to Single follows the current culture's decimal separator.
-                    fileDet.Update = FileNode.SelectSingleNode("update").InnerText
+                    ' The update value is written with a dot decimal, whatever the current culture.
+                    fileDet.Update = Single.Parse(FileNode.SelectSingleNode("update").InnerText, Globalization.CultureInfo.InvariantCulture)
                 End If
                 If Not FileNode.SelectSingleNode("version") Is Nothing Then
                     fileDet.Version = FileNode.SelectSingleNode("version").InnerText
@@ -140,7 +140,7 @@ Public Class XMLFunctions
                         NodeRet.Path = FileNode.SelectSingleNode("path").InnerText
                     End If
                     If Not FileNode.SelectSingleNode("update") Is Nothing Then
-                        NodeRet.Update = FileNode.SelectSingleNode("update").InnerText
+                        NodeRet.Update = Single.Parse(FileNode.SelectSingleNode("update").InnerText, Globalization.CultureInfo.InvariantCulture)
                     End If
                     If Not FileNode.SelectSingleNode("version") Is Nothing Then
                         NodeRet.Version = FileNode.SelectSingleNode("version").InnerText

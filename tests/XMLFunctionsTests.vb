@@ -37,6 +37,20 @@ Public Class XMLFunctionsTests
     End Sub
 
     <Fact>
+    Public Sub ReadsDotDecimalUpdatesUnderACommaCulture()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim xml As New XMLFunctions
+            xml.OpenXMLDoc(WriteFile(Install.SampleVersionList))
+            Assert.Equal(1.2F, xml.GetFiles()(0).Update)
+            Assert.Equal(1.1F, xml.GetFile("unpack").Update)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MalformedFileIsNotOpened()
         Assert.False(New XMLFunctions().OpenXMLDoc(WriteFile("<updates total=""1.2""><file></updates>")))
     End Sub
