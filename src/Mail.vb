@@ -36,60 +36,63 @@ Public Class Mail
 
 
         'メールメッセージオブジェクトの生成
-        Dim msg As New MailMessage()
+        ' The attachments are disposed with it, which closes their files even on a runtime whose
+        ' MailMessage.Dispose leaves them open.
+        Using msg As New MailMessage(), attachments As AttachmentCollection = msg.Attachments
 
-        'メッセージに色々設定
-        With msg
+            'メッセージに色々設定
+            With msg
 
-            '送受信系
-            setAddressCollection(.To, toAddressList)
-            ' An empty or malformed sender address throws here, before anything is sent.
-            .From = New MailAddress(fromAddress)
-            ' To, CC and Bcc may each stay empty, but Send needs at least one recipient in one of
-            ' them or it throws.
-            setAddressCollection(.CC, ccAddressList)
-            setAddressCollection(.Bcc, bccAddressList)
-            ' Each path is opened as a file here, so a missing attachment throws before sending.
-            setAttachmentCollection(.Attachments, attachementFileNames)
+                '送受信系
+                setAddressCollection(.To, toAddressList)
+                ' An empty or malformed sender address throws here, before anything is sent.
+                .From = New MailAddress(fromAddress)
+                ' To, CC and Bcc may each stay empty, but Send needs at least one recipient in one of
+                ' them or it throws.
+                setAddressCollection(.CC, ccAddressList)
+                setAddressCollection(.Bcc, bccAddressList)
+                ' Each path is opened as a file here, so a missing attachment throws before sending.
+                setAttachmentCollection(.Attachments, attachementFileNames)
 
-            '文字エンコード系
-            .SubjectEncoding = System.Text.Encoding.GetEncoding(subjectEncoding)
-            ' An encoding name the system does not know throws ArgumentException.
-            .BodyEncoding = System.Text.Encoding.GetEncoding(bodyEncoding)
+                '文字エンコード系
+                .SubjectEncoding = System.Text.Encoding.GetEncoding(subjectEncoding)
+                ' An encoding name the system does not know throws ArgumentException.
+                .BodyEncoding = System.Text.Encoding.GetEncoding(bodyEncoding)
 
-            '送信状況系
-            .IsBodyHtml = isBodyHtml
-            .DeliveryNotificationOptions = deliveryNotificationOptions
-            .Priority = priority
+                '送信状況系
+                .IsBodyHtml = isBodyHtml
+                .DeliveryNotificationOptions = deliveryNotificationOptions
+                .Priority = priority
 
-            '内容系
-            .Subject = subject
-            .Body = body
+                '内容系
+                .Subject = subject
+                .Body = body
 
-        End With
+            End With
 
-        Dim sc As New SmtpClient()
+            Using sc As New SmtpClient()
 
-        '送信設定
-        With sc
+                '送信設定
+                With sc
 
-            .Host = smtpHostName
-            .Port = smtpPort
+                    .Host = smtpHostName
+                    .Port = smtpPort
 
-            '送信者認証
-            .UseDefaultCredentials = useDefaultCredentials
+                    '送信者認証
+                    .UseDefaultCredentials = useDefaultCredentials
 
-            ' With default credentials, the Windows account running the process authenticates.
-            ' User name and password are used only when that is False.
-            If useDefaultCredentials = False Then
-                .Credentials = New Net.NetworkCredential(smtpUserName, smtpPassword)
-            End If
+                    ' With default credentials, the Windows account running the process authenticates.
+                    ' User name and password are used only when that is False.
+                    If useDefaultCredentials = False Then
+                        .Credentials = New Net.NetworkCredential(smtpUserName, smtpPassword)
+                    End If
 
-            'メール送信実施
-            .Send(msg)
+                    'メール送信実施
+                    .Send(msg)
 
-        End With
-
+                End With
+            End Using
+        End Using
 
     End Sub
 

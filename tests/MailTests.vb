@@ -28,6 +28,20 @@ Public Class MailTests
     End Sub
 
     <Fact>
+    Public Sub SendMailToListsWithAttachmentReleasesTheFile()
+        Dim smtp As New SmtpListener()
+        Dim attachment As String = IO.Path.GetTempFileName()
+        Mail.SendMail("127.0.0.1", {"to@example.com"}, "from@example.com", "件名", "本文", useDefaultCredentials:=False,
+                      ccAddressList:={"cc@example.com"}, bccAddressList:={"bcc@example.com"}, attachementFileNames:={attachment}, smtpPort:=smtp.Port)
+
+        Dim received As String = smtp.Received()
+        Assert.Contains("RCPT TO:<cc@example.com>", received)
+        Assert.Contains("RCPT TO:<bcc@example.com>", received)
+        Assert.Contains("filename=" & IO.Path.GetFileName(attachment), received)
+        IO.File.Open(attachment, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
+    End Sub
+
+    <Fact>
     Public Sub ErrorOutMailsTheExceptionText()
         Dim smtp As New SmtpListener()
         Logger.LogFilePath = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".log")
