@@ -48,6 +48,11 @@ Public Class Logger
     ''' </summary>
     Public Shared Property LogFilePath As String = "C:\Logger.log"
 
+    ''' <summary>
+    ''' ログファイルへの書き込みを直列化するロック
+    ''' </summary>
+    Private Shared ReadOnly LogFileLock As New Object
+
 #End Region
 
 
@@ -261,7 +266,7 @@ Public Class Logger
             'メッセージを追加（必須）
             log = String.Format(log, _
                                    """" & DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss") & """", _
-                                   """" & message _
+                                   """" & Replace(message, """", """""") _
                                    )
 
             '例外情報を出力するなら、情報を出力
@@ -269,7 +274,7 @@ Public Class Logger
                 'エラー情報の取得
                 errorInformation = GetErrorInformation(ex)
                 ' Exception text sits after the message and before the closing quote added below.
-                log = log & vbCrLf & errorInformation
+                log = log & vbCrLf & Replace(errorInformation, """", """""")
             End If
 
             'オブジェクト情報を出力するなら、情報を出力
@@ -277,68 +282,70 @@ Public Class Logger
                 'オブジェクト情報の取得
                 objectInformation = GetObjectInformation(obj, name, nest)
                 ' The object dump goes in the same place, after any exception text.
-                log = log & vbCrLf & objectInformation
+                log = log & vbCrLf & Replace(objectInformation, """", """""")
             End If
 
             ' The message argument opened a double-quoted field. It is closed only here, so the
-            ' multi-line exception and object text stays inside that one field.
+            ' multi-line exception and object text stays inside that one field. Quotes inside it
+            ' are doubled.
             log = log & """"
 
             ' Any failure writing the file (bad path, locked file, no rights) is swallowed. The
-            ' mail step below is then skipped as well, because it sits in the same Try.
+            ' mail below is sent all the same.
             Try
-                ' ログ出力
-                Using sw As New StreamWriter(LogFilePath, True, System.Text.Encoding.Default)
-                    ' Each call opens its own writer in append mode with the system default ANSI
-                    ' code page. The wrapper only serializes writes made through this one
-                    ' instance.
-                    Dim tw As TextWriter = TextWriter.Synchronized(sw)
-                    Try
-                        tw.WriteLine(log)
-                        tw.Flush()
-                    Finally
-                        If sw IsNot Nothing Then
-                            ' The Using block disposes the writer again afterwards. A second close
-                            ' of a StreamWriter does nothing.
-                            sw.Close()
-                        End If
-                    End Try
-                End Using
-
-                'エラー情報をメールで通知する設定なら
-                If ex IsNot Nothing AndAlso lv = LEVEL.ERROR AndAlso ErrorMailSend Then
-
-                    ' The line is already in the file here, so a mail failure only loses the
-                    ' notification.
-                    Try
-                        ' Sent only for ERROR with an exception and ErrorMailSend on. The body is
-                        ' the exception chain text alone, without the message or the object dump.
-                        ' Sending is synchronous, so the caller waits on the SMTP server.
-                        Mail.SendMail(ErrorMailsmtpHostName, _
-                                          ErrorMailtoAddressList, _
-                                          ErrorMailfromAddress, _
-                                          ErrorMailsubject, _
-                                          errorInformation, _
-                                          ErrorMailuseDefaultCredentials, _
-                                          ErrorMailsmtpUserName, _
-                                          ErrorMailsmtpPassword, _
-                                          ErrorMailisBodyHtml, _
-                                          ErrorMailbodyEncoding, _
-                                          ErrorMailsubjectEncoding, _
-                                          ErrorMaildeliveryNotificationOptions, _
-                                          ErrorMailpriority, _
-                                          ErrorMailccAddressList, _
-                                          ErrorMailbccAddressList, _
-                                          ErrorMailattachementFileNames, _
-                                          ErrorMailsmtpPort)
-                    Catch ex2 As Exception
-                        'エラー通知メール送付に失敗したらダメ元
-                    End Try
-
-                End If
-
+                ' Threads that log at once take turns here, so none finds the file still open.
+                SyncLock LogFileLock
+                    ' ログ出力
+                    Using sw As New StreamWriter(LogFilePath, True, System.Text.Encoding.Default)
+                        ' Each call opens its own writer in append mode with the system default ANSI
+                        ' code page. The wrapper only serializes writes made through this one
+                        ' instance.
+                        Dim tw As TextWriter = TextWriter.Synchronized(sw)
+                        Try
+                            tw.WriteLine(log)
+                            tw.Flush()
+                        Finally
+                            If sw IsNot Nothing Then
+                                ' The Using block disposes the writer again afterwards. A second close
+                                ' of a StreamWriter does nothing.
+                                sw.Close()
+                            End If
+                        End Try
+                    End Using
+                End SyncLock
             Catch ex2 As Exception
             End Try
+
+            'エラー情報をメールで通知する設定なら
+            If ex IsNot Nothing AndAlso lv = LEVEL.ERROR AndAlso ErrorMailSend Then
+
+                ' A mail failure only loses the notification.
+                Try
+                    ' Sent only for ERROR with an exception and ErrorMailSend on. The body is
+                    ' the exception chain text alone, without the message or the object dump.
+                    ' Sending is synchronous, so the caller waits on the SMTP server.
+                    Mail.SendMail(ErrorMailsmtpHostName, _
+                                      ErrorMailtoAddressList, _
+                                      ErrorMailfromAddress, _
+                                      ErrorMailsubject, _
+                                      errorInformation, _
+                                      ErrorMailuseDefaultCredentials, _
+                                      ErrorMailsmtpUserName, _
+                                      ErrorMailsmtpPassword, _
+                                      ErrorMailisBodyHtml, _
+                                      ErrorMailbodyEncoding, _
+                                      ErrorMailsubjectEncoding, _
+                                      ErrorMaildeliveryNotificationOptions, _
+                                      ErrorMailpriority, _
+                                      ErrorMailccAddressList, _
+                                      ErrorMailbccAddressList, _
+                                      ErrorMailattachementFileNames, _
+                                      ErrorMailsmtpPort)
+                Catch ex2 As Exception
+                    'エラー通知メール送付に失敗したらダメ元
+                End Try
+
+            End If
 
         End If
     End Sub

@@ -34,6 +34,13 @@ Public Class LoggerTests
     End Sub
 
     <Fact>
+    Public Sub KeepsEveryLineWhenThreadsLogAtOnce()
+        Logger.LogOutLevel = Logger.LEVEL.WARN
+        Threading.Tasks.Parallel.For(0, 200, Sub(i) Logger.WarnOut("line " & i))
+        Assert.Equal(200, LogLines().Length)
+    End Sub
+
+    <Fact>
     Public Sub PutsExceptionChainAndObjectDumpInsideTheMessageField()
         Logger.LogOutLevel = Logger.LEVEL.WARN
         Dim ex As New ApplicationException("outer", New InvalidOperationException("inner"))
