@@ -104,12 +104,12 @@ Public Class SelfUpdateForm
             xmlFunc.OpenXMLDoc(TargetXmlName)
 
             ' -r only relaunches the main program with the Build argument and copies nothing.
-            If _CmdlineArgs.CtlCommand = "-r" Then
+            If _CmdlineArgs.CtlCommand.ToLower = "-r" Then
                 WaitTimer(1)
 
                 ExecApp(CombineWithinBase(_ApplicationPath, xmlFunc.GetFile("auto").Local), _CmdlineArgs.Build)
 
-            ElseIf _CmdlineArgs.CtlCommand = "-u" Then
+            ElseIf _CmdlineArgs.CtlCommand.ToLower = "-u" Then
                 WaitTimer(2)
 
                 Dim UpdateLine As String = String.Empty
