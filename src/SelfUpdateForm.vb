@@ -1,6 +1,5 @@
 #Region " Imports "
 
-Imports SelfUpdater.Functions
 Imports System.Threading
 
 #End Region
@@ -25,9 +24,9 @@ Public Class SelfUpdateForm
 
 #End Region
 
-    Private Sub SubUpdateForm_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub SelfUpdateForm_Load(sender As Object, e As EventArgs) Handles Me.Load
 
-        Logger.DebugOut("[SubUpdateForm_Load]")
+        Logger.DebugOut("[SelfUpdateForm_Load]")
 
         Try
             _ApplicationPath = Utilities.AddBackslashEndsWith(Application.StartupPath)
@@ -58,7 +57,7 @@ Public Class SelfUpdateForm
             DoStart()
 
         Catch ex As Exception
-            Logger.WarnOut("[SubUpdateForm_Load -> Exception]", ex)
+            Logger.WarnOut("[SelfUpdateForm_Load -> Exception]", ex)
             Throw ex
 
         Finally
