@@ -3,16 +3,15 @@ Imports System.Collections.ObjectModel
 Public Class CommandLineArgs
 
     ''' <summary>
-    ''' This is both the default for both domain properties and the value Build leaves out.
+    ''' The default for both domain properties, and the value Build leaves out.
     ''' </summary>
     Const DefaultDomain As String = "http://www.updates.example"
 
-    Const SwitchLen As Integer = 4             ' """/??:"""=4文字
+    Const SwitchLen As Integer = 4             ' "/??:"=4文字
     ''' <summary>
-    ''' Must equal SwitchLen so the value starts right after the colon; otherwise characters are
-    ''' dropped or repeated.
+    ''' The value starts right after the colon.
     ''' </summary>
-    Const ValueIndex As Integer = 4             ' """/??:""" = 0?3⇒ValueIndex=4
+    Const ValueIndex As Integer = SwitchLen             ' "/??:" = 0～3⇒ValueIndex=4
 
     Public Property CtlCommand As String = String.Empty    ' /cm:xxxxxxxx(update/check/download)
     Public Property AppName As String = String.Empty       ' /ap:"yyyyyyyy"(自システムの名前)
@@ -44,7 +43,7 @@ Public Class CommandLineArgs
         ' Count includes unrecognised arguments, so it can exceed the number of properties set.
         Me.Count = Args.Count         ' コマンドライン引数の個数をセットする
         For i = 0 To Args.Count - 1
-            Logger.DebugOut(Args.Item(i).ToString)
+            Logger.DebugOut(Args.Item(i))
             ' Left and Mid take what there is, so an argument shorter than four characters matches
             ' no switch and is skipped like an unknown one.
             work = Left(Args.Item(i), SwitchLen)      ' コマンドライン引数の頭4文字を取り出す
@@ -77,7 +76,7 @@ Public Class CommandLineArgs
     ''' セットされたプロパティから指定されたコマンドライン引数を元に戻して返す
     ''' </summary>
     ''' <returns>String</returns>
-    public Function Build() As String
+    Public Function Build() As String
         ' Each switch adds a leading space, so a non-empty result starts with a space. Values are
         ' trimmed, and blank values are left out.
         Dim buf As String = String.Empty
