@@ -134,14 +134,14 @@ Public Class Logger
 
 
     ''' <summary>
-    ''' MemeのSubjectのエンコーディングを指定。
+    ''' MIMEのSubjectのエンコーディングを指定。
     ''' 日本語環境なら"ISO-2022-JP"が一般的
     ''' </summary>
     Public Shared Property ErrorMailsubjectEncoding As String = "ISO-2022-JP"
 
 
     ''' <summary>
-    ''' Memeのbodyのエンコーディングを指定。
+    ''' MIMEのbodyのエンコーディングを指定。
     ''' 日本語環境なら"ISO-2022-JP"が一般的
     ''' </summary>
     Public Shared Property ErrorMailbodyEncoding As String = "ISO-2022-JP"
@@ -298,19 +298,8 @@ Public Class Logger
                     ' ログ出力
                     Using sw As New StreamWriter(LogFilePath, True, System.Text.Encoding.Default)
                         ' Each call opens its own writer in append mode with the system default ANSI
-                        ' code page. The wrapper only serializes writes made through this one
-                        ' instance.
-                        Dim tw As TextWriter = TextWriter.Synchronized(sw)
-                        Try
-                            tw.WriteLine(log)
-                            tw.Flush()
-                        Finally
-                            If sw IsNot Nothing Then
-                                ' The Using block disposes the writer again afterwards. A second close
-                                ' of a StreamWriter does nothing.
-                                sw.Close()
-                            End If
-                        End Try
+                        ' code page.
+                        sw.WriteLine(log)
                     End Using
                 End SyncLock
             Catch ex2 As Exception
@@ -354,7 +343,7 @@ Public Class Logger
     ''' <summary>
     ''' 例外オブジェクトから情報を取得する
     ''' </summary>
-    Public Shared Shadows Function GetErrorInformation(ByVal ex As Exception) As String
+    Public Shared Function GetErrorInformation(ByVal ex As Exception) As String
         Dim result As String
 
         ' Numbers the outer exception 1 and each inner one 2, 3 and so on.
@@ -383,7 +372,7 @@ Public Class Logger
                         .WriteLine("No:" & count.ToString)
 
                         '例外型名
-                        .WriteLine(tmpEx.GetType.Name.ToString)
+                        .WriteLine(tmpEx.GetType.Name)
 
                         ' 呼び出しスタック
                         .WriteLine("(呼び出しスタック)" & tmpEx.Source)
@@ -431,7 +420,7 @@ Public Class Logger
         Catch ex2 As Exception
             '例外の取り出しに失敗した場合
             result = "例外情報の取得に失敗しました" & vbCrLf & _
-                "" & ex2.GetType().Name.ToString
+                ex2.GetType().Name
         End Try
 
         ' Never throws, so Out can always log something for the exception.
@@ -480,10 +469,7 @@ Public Class Logger
                     Try
 
                         '自身のプロパティ情報を再帰し、値を出力
-                        For Each info As Object In obj.GetType().GetProperties(BindingFlags.Public Or BindingFlags.Instance)
-
-                            'プロパティ名の取得
-                            Dim propertyInfo As PropertyInfo = DirectCast(info, PropertyInfo)
+                        For Each propertyInfo As PropertyInfo In obj.GetType().GetProperties(BindingFlags.Public Or BindingFlags.Instance)
 
                             'インデックス有りプロパティ以外なら
                             If propertyInfo.GetIndexParameters().Length = 0 Then
