@@ -2,7 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>CommandLineArgs, the command line model (J7).</summary>
+''' <summary>CommandLineArgs, the command line model.</summary>
 Public Class CommandLineArgsTests
 
     Private Shared Function Parse(ParamArray args As String()) As CommandLineArgs

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Logger as a caller uses it (J4).</summary>
+''' <summary>Logger as a caller uses it.</summary>
 Public Class LoggerTests
 
     Private ReadOnly LogFile As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".log")

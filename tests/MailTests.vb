@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Mail, and the error mail of Logger, sent to an SMTP listener on 127.0.0.1 (J5).</summary>
+''' <summary>Mail, and the error mail of Logger, sent to an SMTP listener on 127.0.0.1.</summary>
 Public Class MailTests
 
     ''' <summary>What the listener got, with Q-encoded words, quoted-printable and ISO-2022-JP decoded.</summary>

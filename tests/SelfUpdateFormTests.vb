@@ -6,7 +6,7 @@ Imports Xunit
 
 ''' <summary>
 ''' SelfUpdater.exe started as a process in an install folder, with the command line of the main
-''' program (J1-J3).
+''' program.
 ''' </summary>
 Public Class SelfUpdateFormTests
 

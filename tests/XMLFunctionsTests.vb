@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>XMLFunctions on a version list (J6).</summary>
+''' <summary>XMLFunctions on a version list.</summary>
 Public Class XMLFunctionsTests
 
     Private Shared Function WriteFile(ByVal text As String) As String
